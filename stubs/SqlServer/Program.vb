@@ -153,10 +153,12 @@ Module Program
         Dim w As New BinaryWriter(result)
         w.Write(CByte(&H81))
         w.Write(CUShort(dtr.FieldCount))
+        Dim inteiro(dtr.FieldCount - 1) As Boolean
         For i As Integer = 0 To dtr.FieldCount - 1
             w.Write(0)
             w.Write(CUShort(1))
-            If dtr.GetFieldType(i) Is GetType(Integer) Then
+            inteiro(i) = dtr.GetFieldType(i) Is GetType(Integer)
+            If inteiro(i) Then
                 w.Write(New Byte() {&H26, 4})
             Else
                 w.Write(New Byte() {&HE7, &H40, &H1F, 9, 4, &HD0, 0, &H34})
@@ -169,10 +171,9 @@ Module Program
         While dtr.Read()
             w.Write(CByte(&HD1))
             For i As Integer = 0 To dtr.FieldCount - 1
-                Dim inteiro As Boolean = dtr.GetFieldType(i) Is GetType(Integer)
                 If dtr.IsDBNull(i) Then
-                    If inteiro Then w.Write(CByte(0)) Else w.Write(&HFFFFUS)
-                ElseIf inteiro Then
+                    If inteiro(i) Then w.Write(CByte(0)) Else w.Write(&HFFFFUS)
+                ElseIf inteiro(i) Then
                     w.Write(CByte(4))
                     w.Write(dtr.GetInt32(i))
                 Else
