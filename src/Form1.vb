@@ -15,17 +15,20 @@ Public Class Form1
 
         conexao.Open()
         Dim LExcel As New ArrayList
-        Dim dtr As SqlDataReader = sp.ExecuteReader()
-        While dtr.Read() 'dtr.Read() lê enquanto existir registros
-            ' A new array per row is needed because the list keeps references, so reusing one
-            ' would make every entry show the last row. Upper bound FieldCount - 1 gives
-            ' FieldCount slots.
-            Dim values(dtr.FieldCount - 1) As Object
-            dtr.GetValues(values)
-            LExcel.Add(values)
-        End While
-        dtr.Close()
-        conexao.Close()
+        Try
+            Dim dtr As SqlDataReader = sp.ExecuteReader()
+            While dtr.Read() 'dtr.Read() lê enquanto existir registros
+                ' A new array per row is needed because the list keeps references, so reusing one
+                ' would make every entry show the last row. Upper bound FieldCount - 1 gives
+                ' FieldCount slots.
+                Dim values(dtr.FieldCount - 1) As Object
+                dtr.GetValues(values)
+                LExcel.Add(values)
+            End While
+            dtr.Close()
+        Finally
+            conexao.Close()
+        End Try
 
         For Each linha As Object() In LExcel
             For Each campo In linha
