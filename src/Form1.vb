@@ -11,8 +11,6 @@ Public Class Form1
 
         Dim separador As String = "#-------------------------------------------"
 
-        Dim valoresLidosDataReader As Object
-
         conexao.Open()
         Dim LExcel As New ArrayList
         Try
@@ -32,9 +30,8 @@ Public Class Form1
 
         For Each linha As Object() In LExcel
             For Each campo In linha
-                valoresLidosDataReader = campo
                 ' Null database fields appear as empty lines.
-                ListBox1.Items.Add(valoresLidosDataReader.ToString) ' "visualize os dados lidos ooi!
+                ListBox1.Items.Add(campo.ToString) ' "visualize os dados lidos ooi!
             Next
             ListBox1.Items.Add(separador) ' para visualização
         Next
