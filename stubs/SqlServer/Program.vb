@@ -99,13 +99,14 @@ Module Program
                 w.Write(New Byte() {10, 0, 0, 0})
                 WriteDone(w, &HFD, 0, 0)
                 Return login.ToArray()
-            Case Else
+            Case 3 ' RPC
                 Try
-                    If type <> 3 Then Throw New NotSupportedException("The stand-in serves stored-procedure calls only.")
                     Return RunProcedure(message)
                 Catch ex As Exception
                     Return ErrorReply(ex.Message)
                 End Try
+            Case Else
+                Return ErrorReply("The stand-in serves stored-procedure calls only.")
         End Select
     End Function
 
